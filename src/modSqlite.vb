@@ -608,6 +608,29 @@ Module modSqlite
     End Function
 
 
+    ' Each reads the two-byte little-endian raw field at offset and gives the value rounded to two
+    ' decimals, with "." as decimal separator, for the SQL text.
+    Private Function GetTemperature(rec() As Byte, offset As Integer, manuf As Byte) As String
+        Select Case manuf
+            Case &H93, &H9B, &H9D
+                Return Math.Round(175.72 * BitConverter.ToUInt16(rec, offset) / 65536 - 46.85, 2).ToString.Replace(",", ".")
+            Case Else
+                Return Math.Round(BitConverter.ToInt16(rec, offset) / 16, 2).ToString.Replace(",", ".")
+        End Select
+    End Function
+
+    Private Function GetHumidity(rec() As Byte, offset As Integer) As String
+        Return Math.Round(125 * BitConverter.ToUInt16(rec, offset) / 65536 - 6, 2).ToString.Replace(",", ".")
+    End Function
+
+    Private Function GetPressure(rec() As Byte, offset As Integer) As String
+        Return Math.Round(BitConverter.ToUInt16(rec, offset) / 16, 2).ToString.Replace(",", ".")
+    End Function
+
+    Private Function GetAdc(rec() As Byte, offset As Integer) As String
+        Return BitConverter.ToUInt16(rec, offset).ToString
+    End Function
+
     Private Function TimeToStr(t As Date, Optional p As Boolean = False) As String
         If p = True Then
             Return "'" & t.ToString("yyyy-MM-ddTHH:mm:ss") & "'"
