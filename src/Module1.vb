@@ -331,8 +331,9 @@ Partial Module Module1
     ''' </summary>
     Public Function Command(ByVal cmd As String, Optional TimeOut As UInteger = 4000) As Integer
 
-        writer.WriteLine(cmd)
+        ' The semaphore is made before the line goes out, so a quick reply cannot release the old one.
         _pool = New SemaphoreSlim(0)
+        writer.WriteLine(cmd)
 
         If _pool.Wait(TimeOut) Then
 
@@ -520,12 +521,11 @@ Partial Module Module1
 
         Result = 0
         CurrConnection = connection
+        _pool = New SemaphoreSlim(0)
         writer.WriteLine(str.ToLower)
         If NoAck Then
             Return 1
         End If
-
-        _pool = New SemaphoreSlim(0)
 
         If _pool.Wait(TimeOut) = False Then
             Return ERROR_TIMEOUT

@@ -36,6 +36,7 @@ Module btcli
 
     Private Const ConnectionHandle As String = "0x0040"
     Private Connection As String = ""
+    Private Unconfirmed As Boolean ' an indication waits for its confirmation, and no other is sent
 
     Sub Main()
 
@@ -100,7 +101,10 @@ Module btcli
         If pdu.Length = 0 Then Exit Sub
 
         Dim op As Byte = pdu(0)
-        If op = &H1E Then Exit Sub ' confirmation of an indication
+        If op = &H1E Then ' confirmation of an indication
+            Unconfirmed = False
+            Exit Sub
+        End If
         If pdu.Length < 3 Then
             Acl("01" & op.ToString("x2") & "000006")
             Exit Sub
@@ -136,7 +140,8 @@ Module btcli
                 End If
                 attr.Value = pdu.Skip(3).ToArray()
                 If op = &H12 Then Acl("13")
-                If handle = ConfigHandle AndAlso attr.Value.Length = 2 AndAlso attr.Value(1) = 0 AndAlso (attr.Value(0) = 1 OrElse attr.Value(0) = 2) Then
+                If handle = ConfigHandle AndAlso attr.Value.Length = 2 AndAlso attr.Value(1) = 0 AndAlso (attr.Value(0) = 1 OrElse (attr.Value(0) = 2 AndAlso Not Unconfirmed)) Then
+                    Unconfirmed = attr.Value(0) = 2
                     ' The peer sends its value a moment later, over the air.
                     Dim pdu2 As String = If(attr.Value(0) = 1, "1b", "1d") & Le16(NotifyHandle) & ToHex(Attributes(NotifyHandle - 1).Value)
                     Threading.Tasks.Task.Delay(200).ContinueWith(Sub(t) Acl(pdu2))
