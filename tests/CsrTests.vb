@@ -11,8 +11,8 @@ Public Class CsrTests
     Public Sub CsrStartsToolAndAnswersResetIgnoringNonHex()
         Using hub As New Hub, client As New Client("/csr")
             Assert.True(hub.Prints("CSR USB: OK"))
-            client.Send("01030C0")
-            client.Send("01030CXY")
+            client.Send("010B20070140" & "0")
+            client.Send("010B20070140" & "XY")
             client.Send("01030C00")
             Assert.Equal("040E0401030C00", client.Receive())
         End Using
@@ -29,7 +29,7 @@ Public Class CsrTests
             Next
             Assert.Contains("040E04010C2000", received)
             Assert.Contains("043E1A02010000" & Address & "0F" & "02010609FF90820400E3050000" & "00C4", received)
-            Assert.Contains("043E1402010400" & Address & "09" & "0609694E6F6465" & "00C4", received)
+            Assert.Contains("043E1502010400" & Address & "0A" & "070953656E736F72" & "00C4", received)
             Assert.Contains("043E1602010000" & "332211005A5A" & "0B" & "0201040503AABBCCDD" & "00B5", received)
             Assert.Equal("040E04010C2000", client.Ask("010C20020000", "04"))
         End Using
@@ -50,11 +50,11 @@ Public Class CsrTests
             Assert.Equal("043E0401000100", client.Ask(Connect, "04"))
 
             ' Read by type, 16-bit (device name) and 128-bit UUID.
-            Assert.Equal("0201000900" & "09070100" & "694e6f6465", client.Ask("0201000700" & "08" & "0100" & "FFFF" & "002A", "02"))
+            Assert.Equal("0201000A00" & "09080100" & "53656e736f72", client.Ask("0201000700" & "08" & "0100" & "FFFF" & "002A", "02"))
             Assert.Equal("0201000600" & "090402001234", client.Ask("0201001500" & "08" & "0100" & "FFFF" & "9E140F7A5E7C4CB8A6A4F37E2C7C9BD1", "02"))
 
             ' Read, and a long read that goes on through read blob.
-            Assert.Equal("0201000600" & "0b694e6f6465", client.Ask("0201000300" & "0A" & "0100", "02"))
+            Assert.Equal("0201000700" & "0b53656e736f72", client.Ask("0201000300" & "0A" & "0100", "02"))
             Dim value As String = String.Concat(Text.Encoding.ASCII.GetBytes("a value longer than one ATT_MTU can carry").Select(Function(b) b.ToString("x2")))
             Assert.Equal("020100" & (value.Length \ 2 + 1).ToString("X2") & "000b" & value, client.Ask("0201000300" & "0A" & "0500", "02"))
 

@@ -8,7 +8,7 @@ Public Class HubTests
     <Fact>
     Public Sub StartPrintsBannerMakesDataFolderAndReadsInterfaces()
         Using hub As New Hub(Sub(folder) File.WriteAllText(Path.Combine(folder, "interfaces.txt"), "COM3" & vbLf))
-            Assert.True(hub.Prints("iNode Hub Server ver. 1.14"))
+            Assert.True(hub.Prints("Hub Server ver. 1.14"))
             Assert.True(hub.Prints("OS Linux"))
             Assert.True(hub.Prints("Port from 'interfaces.txt': COM3"))
             Assert.True(Directory.Exists(Path.Combine(hub.Config, "iNode/data")))

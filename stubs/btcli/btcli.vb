@@ -19,7 +19,7 @@ Module btcli
     End Class
 
     Private ReadOnly Advertisers As Advertiser() = {
-        New Advertiser With {.Address = "d0f01a2b3c4d", .Connectable = True, .Data = "02010609ff90820400e3050000", .ScanResponse = "0609694e6f6465", .Rssi = -60},
+        New Advertiser With {.Address = "d0f01a2b3c4d", .Connectable = True, .Data = "02010609ff90820400e3050000", .ScanResponse = "070953656e736f72", .Rssi = -60},
         New Advertiser With {.Address = "5a5a00112233", .Connectable = False, .Data = "0201040503aabbccdd", .Rssi = -75}}
 
     Private ReadOnly CustomType As String = "9e140f7a5e7c4cb8a6a4f37e2c7c9bd1"
@@ -28,7 +28,7 @@ Module btcli
     Private Const ConfigHandle As Integer = 4
 
     Private ReadOnly Attributes As Attribute() = {
-        New Attribute With {.Handle = 1, .Type = "002a", .Value = Text.Encoding.ASCII.GetBytes("iNode")},
+        New Attribute With {.Handle = 1, .Type = "002a", .Value = Text.Encoding.ASCII.GetBytes("Sensor")},
         New Attribute With {.Handle = 2, .Type = CustomType, .Value = {&H12, &H34}},
         New Attribute With {.Handle = NotifyHandle, .Type = "192a", .Value = {&H64}},
         New Attribute With {.Handle = ConfigHandle, .Type = "0229", .Value = {0, 0}},
