@@ -67,6 +67,8 @@ Partial Module Module1
             Case Else
 
         End Select
+        ' No back end is active until the next client opens one, so NoInterfaceAck answers again.
+        Mode = Modes.NONE
 
     End Sub
 

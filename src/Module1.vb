@@ -140,7 +140,7 @@ Partial Module Module1
             Return False
         End If
 
-        If Command("reset") = 0 Then
+        If Command("reset") <> 1 Then
             Console.ForegroundColor = ConsoleColor.Red
             Console.WriteLine("CSR USB: Error")
             Return False
@@ -198,7 +198,7 @@ Partial Module Module1
         If InStr(c, "HCI TRANSPORT FAILED") > 0 Then
             Result = ERROR_CMD
             Exit Sub
-        ElseIf c.Substring(0, 6) = "usb on" Then
+        ElseIf Left(c, 6) = "usb on" Then
             Result = 1
             _pool.Release()
             Exit Sub
@@ -395,11 +395,11 @@ Partial Module Module1
 
             Case "010C20020100"
                 Debug.WriteLine("Scan on")
-                If Command("le_scan") <> 0 Then ws.SendData("040E04010C2000")
+                If Command("le_scan") = 1 Then ws.SendData("040E04010C2000")
 
             Case "010C20020000"
                 Debug.WriteLine("Scan off")
-                If Command("lesse d d") <> 0 Then ws.SendData("040E04010C2000")
+                If Command("lesse d d") = 1 Then ws.SendData("040E04010C2000")
 
 
             Case "010D20192800"
@@ -466,7 +466,8 @@ Partial Module Module1
 
     ''' <summary>
     ''' Reads further 22-byte chunks from offset 22, sending the offset little-endian (22 as "1600",
-    ''' 44 as "2C00"). It stops after the first "0d" reply shorter than 46 characters.
+    ''' 44 as "2C00"). It stops after the first "0d" reply shorter than 46 characters, and at any
+    ''' other reply, such as an ATT error, with "".
     ''' </summary>
     Private Function ReadBlob(ByVal handle As String) As String
 
@@ -482,6 +483,8 @@ Partial Module Module1
                 Else
                     Exit Function
                 End If
+            Else
+                Exit Do
             End If
 
         Loop

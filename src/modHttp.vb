@@ -34,97 +34,108 @@ Module modHttp
             End If
             Dim context As HttpListenerContext = http.EndGetContext(ar)
             http.BeginGetContext(AddressOf requestWait, Nothing)
-            Dim url = tuneUrl(context.Request.RawUrl)
+            Try
+                Dim url = context.Request.RawUrl
+                Debug.WriteLine(url)
+                ii = InStr(url, "?")
+                If ii > 0 Then
+                    ' Split before decoding, and each parameter decoded once, so an encoded "&", "+" or "%" stays in its value.
+                    Kt = url.Substring(ii).Split("&"c).Select(Function(p) HttpUtility.UrlDecode(p)).ToArray()
+                    url = url.Substring(0, ii - 1)
+                End If
+                url = tuneUrl(url)
+                context.Response.AddHeader("Access-Control-Allow-Origin", "*")
 
-            url = HttpUtility.UrlDecode(url)
-            Debug.WriteLine(url)
-            ii = InStr(url, "?")
-            If ii > 0 Then
-                Kt = url.Substring(ii).Split("&"c)
-                url = url.Substring(0, ii - 1)
-            End If
-            context.Response.AddHeader("Access-Control-Allow-Origin", "*")
+                context.Response.ContentType = "text/html"
+                If context.Request.HttpMethod = "POST" Then
+                    Dim rs = New StreamReader(context.Request.InputStream, context.Request.ContentEncoding)
 
-            context.Response.ContentType = "text/html"
-            If context.Request.HttpMethod = "POST" Then
-                Dim rs = New StreamReader(context.Request.InputStream, context.Request.ContentEncoding)
+                    context.Response.StatusCode = 200
 
-                context.Response.StatusCode = 200
+                    Select Case url.ToLower
+                        Case "query.php"
+                            Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Query(Kt, rs.ReadToEnd))
+                            context.Response.ContentLength64 = sendBuffer.Length
+                            context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
+                        Case "nonquery.cgi"
 
-                Select Case url.ToLower
-                    Case "query.php"
-                        Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Query(Kt, rs.ReadToEnd))
-                        context.Response.ContentLength64 = sendBuffer.Length
+                        Case "insert.php"
+                            If context.Request.UrlReferrer IsNot Nothing AndAlso InStr(context.Request.UrlReferrer.ToString(), Refstr) > 0 Then
+                                modSqlite.Insert(Kt, rs.ReadToEnd)
+                            Else
+                                If IsLicensed Then
+                                    modSqlite.Insert(Kt, rs.ReadToEnd)
+                                End If
+                                Console.ForegroundColor = ConsoleColor.Red
+                                Console.WriteLine("HTTP Server error")
+                            End If
+
+                        Case Else
+                            context.Response.StatusCode = 404
+                    End Select
+                    context.Response.ContentEncoding = Encoding.UTF8
+                    context.Response.KeepAlive = False
+                    context.Response.Close()
+                Else
+                    If url = "hub.php" Then
+                        Dim sendBuffer = Encoding.UTF8.GetBytes("Windows 1.14")
+                        context.Response.StatusCode = 200
                         context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
-                    Case "nonquery.cgi"
+                        context.Response.OutputStream.Close()
 
-                    Case "insert.php"
+                    ElseIf url = "dir.php" Then
+
+                        Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Dir())
+                        context.Response.StatusCode = 200
+                        context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
+                        context.Response.OutputStream.Close()
+
+                    ElseIf url = "rename.php" Then
                         If context.Request.UrlReferrer IsNot Nothing AndAlso InStr(context.Request.UrlReferrer.ToString(), Refstr) > 0 Then
-                            modSqlite.Insert(Kt, rs.ReadToEnd)
+                            modSqlite.Rename(Kt)
                         Else
                             If IsLicensed Then
-                                modSqlite.Insert(Kt, rs.ReadToEnd)
+                                modSqlite.Rename(Kt)
                             End If
                             Console.ForegroundColor = ConsoleColor.Red
                             Console.WriteLine("HTTP Server error")
                         End If
 
-                    Case Else
-                        context.Response.StatusCode = 404
-                End Select
-                context.Response.ContentEncoding = Encoding.UTF8
-                context.Response.KeepAlive = False
-                context.Response.Close()
-            Else
-                If url = "hub.php" Then
-                    Dim sendBuffer = Encoding.UTF8.GetBytes("Windows 1.14")
-                    context.Response.StatusCode = 200
-                    context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
-                    context.Response.OutputStream.Close()
+                        Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Dir())
+                        context.Response.StatusCode = 200
+                        context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
+                        context.Response.OutputStream.Close()
 
-                ElseIf url = "dir.php" Then
-
-                    Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Dir())
-                    context.Response.StatusCode = 200
-                    context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
-                    context.Response.OutputStream.Close()
-
-                ElseIf url = "rename.php" Then
-                    If context.Request.UrlReferrer IsNot Nothing AndAlso InStr(context.Request.UrlReferrer.ToString(), Refstr) > 0 Then
-                        modSqlite.Rename(Kt)
-                    Else
-                        If IsLicensed Then
-                            modSqlite.Rename(Kt)
-                        End If
-                        Console.ForegroundColor = ConsoleColor.Red
-                        Console.WriteLine("HTTP Server error")
-                    End If
-
-                    Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Dir())
-                    context.Response.StatusCode = 200
-                    context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
-                    context.Response.OutputStream.Close()
-
-                ElseIf url = "delete.php" Then
-                    If context.Request.UrlReferrer IsNot Nothing AndAlso InStr(context.Request.UrlReferrer.ToString(), Refstr) > 0 Then
-                        modSqlite.Delete(Kt)
-                    Else
-                        If IsLicensed Then
+                    ElseIf url = "delete.php" Then
+                        If context.Request.UrlReferrer IsNot Nothing AndAlso InStr(context.Request.UrlReferrer.ToString(), Refstr) > 0 Then
                             modSqlite.Delete(Kt)
+                        Else
+                            If IsLicensed Then
+                                modSqlite.Delete(Kt)
+                            End If
+                            Console.ForegroundColor = ConsoleColor.Red
+                            Console.WriteLine("HTTP Server error")
                         End If
-                        Console.ForegroundColor = ConsoleColor.Red
-                        Console.WriteLine("HTTP Server error")
+
+                        Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Dir())
+                        context.Response.StatusCode = 200
+                        context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
+                        context.Response.OutputStream.Close()
+
+                    Else
+                        return404(context)
                     End If
-
-                    Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Dir())
-                    context.Response.StatusCode = 200
-                    context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
-                    context.Response.OutputStream.Close()
-
-                Else
-                    return404(context)
                 End If
-            End If
+            Catch ex As Exception
+                ' A failed call or a dropped client ends this request alone, with 500 where the status can still be set.
+                Debug.WriteLine(ex.Message)
+                Try
+                    context.Response.StatusCode = 500
+                    context.Response.Close()
+                Catch
+                    context.Response.Abort()
+                End Try
+            End Try
         End Sub
 
 

@@ -46,7 +46,7 @@ Module modSqlite
         End If
 
         ' Odsepnij wszystkie polecenia inne niż odczyt
-        If str.Substring(0, 6).ToLower <> "select" Then
+        If Left(str, 6).ToLower <> "select" Then
             Return False
         End If
 
@@ -55,7 +55,8 @@ Module modSqlite
         End If
 
         ' Połącz z bazą
-        con = New SQLite.SQLiteConnection("Data Source=" & DataPath & dbname & ".sqlite")
+        ' Read only, so that a write statement after the select fails too.
+        con = New SQLite.SQLiteConnection("Data Source=" & DataPath & dbname & ".sqlite;Read Only=True")
         con.Open()
 
         Try
@@ -147,9 +148,11 @@ Module modSqlite
 
         data1 = Text.Encoding.Default.GetBytes(data)
 
-        SaveRecords(data1, arg)
-
-        con.Close()
+        Try
+            SaveRecords(data1, arg)
+        Finally
+            con.Close()
+        End Try
 
         Return True
 
@@ -286,6 +289,8 @@ Module modSqlite
             dbCommand.ExecuteNonQuery()
         End If
 
+        ' A cut record at the end is dropped, so that every loop here steps over whole records.
+        ReDim Preserve Data(Data.Length - Data.Length Mod 8 - 1)
         For j = 0 To Data.Length - 8 Step 8
             If (Data(j) And &HF0) = &HA0 And Data(j + 5) = 0 Then
                 Exit For
@@ -338,14 +343,14 @@ Module modSqlite
                         Dim tm As UInt32
                         Dim ti As UInt32
                         Dim td As UInt16
-                        tm = t0.Subtract(lastt).Minutes
+                        tm = t0.Subtract(lastt).TotalMinutes
                         dbCommand.CommandText = "INSERT Or REPLACE INTO Energy VALUES "
                         If (tm > 1) And (lastevn > 0) Then
                             ti = BitConverter.ToUInt32(rec, 1) - lastevn
                             td = Math.Round((BitConverter.ToUInt32(rec, 1) - lastevn - (BitConverter.ToUInt16(rec, 5) And 4095)) / (tm - 1))
                             Dim tt As Date = lastt.AddMinutes(1)
                             While tt < t0
-                                ti = tt.Subtract(lastt).Minutes * td + (lastevn)
+                                ti = tt.Subtract(lastt).TotalMinutes * td + (lastevn)
                                 dbCommand.CommandText += "(" & TimeToStr(tt, False) & "," & ti & "," & CUInt(td) & "),"
                                 tt = tt.AddMinutes(1)
                             End While
@@ -527,6 +532,7 @@ Module modSqlite
                 If b.Substring(b.Length - 7) = ".sqlite" Then
                     If b1 = b.Substring(0, b.Length - 7) Then
                         IO.File.Delete(DataPath & b1 & ".sqlite")
+                        Return True
                     End If
                 End If
             End If

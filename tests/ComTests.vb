@@ -13,6 +13,11 @@ Public Class ComTests
                 Assert.Equal("040E0401030C00" & vbCr, client.Receive())
             End Using
             Assert.True(hub.Prints("Close port COM3"))
+
+            ' A port that does not open leaves no back end after the last one: reset gets the error status.
+            Using client As New Client("/com7")
+                Assert.Equal("040F0401030C03", client.Ask("01030C00", "04"))
+            End Using
         End Using
     End Sub
 

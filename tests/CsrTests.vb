@@ -57,6 +57,9 @@ Public Class CsrTests
             Assert.Equal("0201000700" & "0b53656e736f72", client.Ask("0201000300" & "0A" & "0100", "02"))
             Dim value As String = String.Concat(Text.Encoding.ASCII.GetBytes("a value longer than one ATT_MTU can carry").Select(Function(b) b.ToString("x2")))
             Assert.Equal("020100" & (value.Length \ 2 + 1).ToString("X2") & "000b" & value, client.Ask("0201000300" & "0A" & "0500", "02"))
+            ' A value that fills one read: read blob gets an ATT error, and the first read stands.
+            value = String.Concat(Text.Encoding.ASCII.GetBytes("twenty-two bytes long!").Select(Function(b) b.ToString("x2")))
+            Assert.Equal("0201001700" & "0b" & value, client.Ask("0201000300" & "0A" & "0600", "02"))
 
             ' Write request: answered, and an ATT error fails it.
             Assert.Equal("020100010013", client.Ask("0201000500" & "12" & "0200" & "5678", "02"))
@@ -78,9 +81,10 @@ Public Class CsrTests
             Assert.Equal("043E0401000100", client.Ask(Connect, "04"))
             Assert.Equal("04050400010016", client.Ask("010604030100", "04"))
 
-            ' The tool has dropped the link, so a read gets no answer.
+            ' The tool has dropped the link, so a read gets no answer, and its short error line is passed over.
             client.Send("0201000300" & "0A" & "0100")
             Assert.Equal("timeout", client.Receive(2000))
+            Assert.Equal("040E0401030C00", client.Ask("01030C00", "04"))
         End Using
     End Sub
 

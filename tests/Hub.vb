@@ -90,6 +90,10 @@ Public Class Hub
         End Try
     End Function
 
+    Public Shared Function Query(database As String, sql As String) As String
+        Return Http("POST", "query.php?name=" & database, Encoding.ASCII.GetBytes(sql)).Text
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Using kill = Diagnostics.Process.Start("kill", "-TERM " & process.Id)
             kill.WaitForExit()

@@ -41,11 +41,19 @@ Public Class HubTests
             Assert.Equal(404, Hub.Http("GET", "index.html").Status)
             Assert.Equal(404, Hub.Http("POST", "nothing.php", {}).Status)
 
-            ' A query on a name that has no file yet makes an empty database of it.
-            Assert.Equal("3;x" & vbCrLf & "4;y", Hub.Http("POST", "query.php?name=a", Encoding.ASCII.GetBytes("select 1+2, 'x' union select 4, 'y' order by 1")).Text)
-            Assert.Equal("False", Hub.Http("POST", "query.php?name=a", Encoding.ASCII.GetBytes("create table t (v)")).Text)
-            Hub.Http("POST", "query.php?name=b", Encoding.ASCII.GetBytes("select 1"))
-            Assert.Equal({"a", "b"}, Hub.Http("GET", "dir.php").Text.Split(";"c).OrderBy(Function(name) name))
+            ' An empty file is an empty database.
+            File.WriteAllBytes(Path.Combine(hub.Config, "iNode/data/a.sqlite"), {})
+            File.WriteAllBytes(Path.Combine(hub.Config, "iNode/data/b+1.sqlite"), {})
+            Assert.Equal("3;x" & vbCrLf & "4;y", Hub.Query("a", "select 1+2, 'x' union select 4, 'y' order by 1"))
+            Assert.Equal("1", Hub.Query("b%2B1", "select 1"))
+
+            ' Only reads: a write after a select changes nothing; a short body or no name is refused.
+            Assert.Equal("False", Hub.Query("a", "create table t (v)"))
+            Hub.Query("a", "select 1; create table t (v)")
+            Assert.Equal("0", Hub.Query("a", "select count(*) from sqlite_master"))
+            Assert.Equal("False", Hub.Query("a", "sel"))
+            Assert.Equal(500, Hub.Http("POST", "query.php", Encoding.ASCII.GetBytes("select 1")).Status)
+            Assert.Equal({"a", "b+1"}, Hub.Http("GET", "dir.php").Text.Split(";"c).OrderBy(Function(name) name))
         End Using
     End Sub
 

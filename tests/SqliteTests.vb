@@ -27,15 +27,16 @@ Public Class SqliteTests
         Return Record(&HB0, BitConverter.GetBytes(second).Concat(BitConverter.GetBytes(first)).Concat({quantity}).Concat(BitConverter.GetBytes(third)).ToArray())
     End Function
 
+    ' An energy record: the counter in bytes 1 to 4, the last minute's count in the low 12 bits of 5 and 6.
+    Private Shared Function Energy(counter As UInteger, current As UShort) As Byte()
+        Return Record(&H50, BitConverter.GetBytes(counter).Concat(BitConverter.GetBytes(current)).ToArray())
+    End Function
+
     Private Shared Sub Store(hub As Hub, name As String, type As String, ParamArray records As Byte()())
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", hub.Config)
         modSqlite.Init()
         Assert.True(modSqlite.Insert({"name=" & name, "type=" & type, "interval=5"}, Encoding.Default.GetChars(records.SelectMany(Function(r) r).ToArray())))
     End Sub
-
-    Private Shared Function Query(database As String, sql As String) As String
-        Return Hub.Http("POST", "query.php?name=" & database, Encoding.ASCII.GetBytes(sql)).Text
-    End Function
 
     <Fact>
     Public Sub StoreIsRefusedWithoutReferer()
@@ -45,7 +46,7 @@ Public Class SqliteTests
             Assert.True(hub.Prints("HTTP Server error"))
             Assert.Equal("", Hub.Http("GET", "dir.php").Text)
 
-            Query("93_log", "select 1")
+            IO.File.WriteAllBytes(IO.Path.Combine(hub.Config, "iNode/data/93_log.sqlite"), {})
             Assert.Equal("93_log", Hub.Http("GET", "rename.php?old=93_log&new=kitchen").Text)
             Assert.Equal("93_log", Hub.Http("GET", "delete.php?name=93_log").Text)
         End Using
@@ -62,25 +63,35 @@ Public Class SqliteTests
                   Triple(1, &H4000, &HFFFF, &HFFFF),
                   Time(T + 100, &H82, &H8000))
 
-            Assert.Equal("interval;5", Query("93_log", "select * from Settings"))
-            Assert.Equal("2026-01-01T00:00;3", Query("93_log", "select cast(time as text), val from Batt"))
-            Assert.Equal("2026-01-01T00:01:40;130;41.01", Query("93_log", "select cast(time as text), evn, val from Events"))
-            Assert.Equal("2026-01-01T00:00;56.5" & vbCrLf & "2026-01-01T00:05;25.25", Query("93_log", "select cast(time as text), val from Hum order by time"))
+            Assert.Equal("interval;5", Hub.Query("93_log", "select * from Settings"))
+            Assert.Equal("2026-01-01T00:00;3", Hub.Query("93_log", "select cast(time as text), val from Batt"))
+            Assert.Equal("2026-01-01T00:01:40;130;41.01", Hub.Query("93_log", "select cast(time as text), evn, val from Events"))
+            Assert.Equal("2026-01-01T00:00;56.5" & vbCrLf & "2026-01-01T00:05;25.25", Hub.Query("93_log", "select cast(time as text), val from Hum order by time"))
             Assert.Equal("2026-01-01T00:00;41.01" & vbCrLf & "2026-01-01T00:05;-2.92" & vbCrLf & "2026-01-01T00:10;41.01" & vbCrLf & "2026-01-01T00:15;-2.92",
-                         Query("93_log", "select cast(time as text), val from Temp order by time"))
+                         Hub.Query("93_log", "select cast(time as text), val from Temp order by time"))
         End Using
     End Sub
 
     <Fact>
     Public Sub InsertStoresSignedSixteenthsWithoutHumidityAndRenameAndDeleteChangeListing()
         Using hub As New Hub
-            Store(hub, "log", "91", Time(T, 0, 3000), Triple(1, &H158, &HFF00, &HFFFF))
-            Assert.Equal("2026-01-01T00:00;21.5" & vbCrLf & "2026-01-01T00:05;-16", Query("91_log", "select cast(time as text), val from Temp order by time"))
+            ' A cut record at the end is left out.
+            Store(hub, "log", "91", Time(T, 0, 3000), Triple(1, &H158, &HFF00, &HFFFF), New Byte() {&HB0, 1, 2})
+            Assert.Equal("2026-01-01T00:00;21.5" & vbCrLf & "2026-01-01T00:05;-16", Hub.Query("91_log", "select cast(time as text), val from Temp order by time"))
 
             modSqlite.Rename({"old=91_log", "new=kitchen"})
             Assert.Equal("kitchen", Hub.Http("GET", "dir.php").Text)
-            modSqlite.Delete({"name=kitchen"})
+            Assert.True(modSqlite.Delete({"name=kitchen"}))
             Assert.Equal("", Hub.Http("GET", "dir.php").Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InsertFillsEveryMinuteOfAnEnergyGapOverAnHour()
+        Using hub As New Hub
+            ' 1000, then 61 minutes later 1605 with 5 in its own minute: 10 a minute in between.
+            Store(hub, "log", "82", Time(T, 0, 3000), Energy(1000, 0), Time(T + 61 * 60, 0, 3000), Energy(1605, 5))
+            Assert.Equal("60;1600", Hub.Query("82_log", "select count(*), max(val1) from Energy where val2 = 10"))
         End Using
     End Sub
 

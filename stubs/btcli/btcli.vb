@@ -32,7 +32,8 @@ Module btcli
         New Attribute With {.Handle = 2, .Type = CustomType, .Value = {&H12, &H34}},
         New Attribute With {.Handle = NotifyHandle, .Type = "192a", .Value = {&H64}},
         New Attribute With {.Handle = ConfigHandle, .Type = "0229", .Value = {0, 0}},
-        New Attribute With {.Handle = 5, .Type = LongType, .Value = Text.Encoding.ASCII.GetBytes("a value longer than one ATT_MTU can carry")}}
+        New Attribute With {.Handle = 5, .Type = LongType, .Value = Text.Encoding.ASCII.GetBytes("a value longer than one ATT_MTU can carry")},
+        New Attribute With {.Handle = 6, .Type = "242a", .Value = Text.Encoding.ASCII.GetBytes("twenty-two bytes long!")}}
 
     Private Const ConnectionHandle As String = "0x0040"
     Private Connection As String = ""
@@ -68,7 +69,8 @@ Module btcli
                         Console.WriteLine("evt disconnection_complete " & tokens(1) & " reason 0x16")
                     End If
                 Case "aclr"
-                    If tokens.Length > 1 AndAlso tokens(1) = Connection Then Att(line)
+                    ' A request on a link that is not open gets a short error line.
+                    If tokens.Length > 1 AndAlso tokens(1) = Connection Then Att(line) Else Console.WriteLine("error")
             End Select
             line = Console.ReadLine()
         Loop
@@ -128,6 +130,8 @@ Module btcli
                 Dim offset As Integer = If(op = &HC AndAlso pdu.Length >= 5, pdu(3) Or (CInt(pdu(4)) << 8), 0)
                 If attr Is Nothing Then
                     Acl("01" & op.ToString("x2") & Le16(handle) & "01")
+                ElseIf op = &HC AndAlso attr.Value.Length <= 22 Then ' one read holds it all: not a long attribute
+                    Acl("010c" & Le16(handle) & "0b")
                 ElseIf offset > attr.Value.Length Then
                     Acl("01" & op.ToString("x2") & Le16(handle) & "07")
                 Else
