@@ -1,5 +1,5 @@
 ' Stand-in for WMI (GetObject("winmgmts:...")), which Mono lacks: built into the hub only where
-' the build is not on Windows, so that the unqualified GetObject in Module1.2.vb binds here and
+' the build is not on Windows, so that the unqualified GetObject in Module1.Serial.vb binds here and
 ' not to the VB runtime's. ExecQuery serves Win32_SerialPort alone, from the device registry that
 ' USBPortEnumerator reads: PNPDeviceID is the instance's key path, upper case as on Windows,
 ' DeviceID its PortName.
