@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Jobs 9 and 10: /com through the serial dongle stand-in on COM3 (stubs/dongle).</summary>
+''' <summary>/com through the serial dongle stand-in on COM3 (stubs/dongle).</summary>
 Public Class ComTests
 
     <Fact>

@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Jobs 4 to 8: /csr through btcli.exe (the stand-in in stubs/btcli).</summary>
+''' <summary>/csr through btcli.exe (the stand-in in stubs/btcli).</summary>
 Public Class CsrTests
 
     ' The connectable advertiser of the stand-in, as the tool prints it and little-endian as in HCI.

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports Xunit
 
-''' <summary>Jobs 1 to 3 and 11 to 17: the start, a client with no usable interface, and HTTP.</summary>
+''' <summary>The start, a client with no usable interface, and HTTP.</summary>
 Public Class HubTests
 
     <Fact>

@@ -3,8 +3,8 @@ Imports System.Text
 Imports Xunit
 
 ''' <summary>
-''' Jobs 14 to 16: refused without the licence check's referer; the store behind that check is
-''' called directly (modSqlite) on the hub's data folder and read back through query.php.
+''' Store, rename and delete: refused without the licence check's referer; the store behind that
+''' check is called directly (modSqlite) on the hub's data folder and read back through query.php.
 ''' </summary>
 Public Class SqliteTests
 
