@@ -17,7 +17,6 @@ Partial Module Module1
             Mode = Modes.NONE
             Console.ForegroundColor = ConsoleColor.Red
             Console.WriteLine("Not specified interface !")
-            Mode = Modes.NONE
             ws.Disconnect()
             Exit Sub
         End If

@@ -78,7 +78,7 @@ Module modHttp
                     context.Response.Close()
                 Else
                     If url = "hub.php" Then
-                        Dim sendBuffer = Encoding.UTF8.GetBytes("Windows 1.14")
+                        Dim sendBuffer = Encoding.UTF8.GetBytes("Windows " & Version)
                         context.Response.StatusCode = 200
                         context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
                         context.Response.OutputStream.Close()

@@ -81,7 +81,7 @@ Module modSqlite
 
 
         Catch ex As Exception
-            Debug.WriteLine("Error:  " & ex.Message.ToString)
+            Debug.WriteLine("Error:  " & ex.Message)
         End Try
 
         con.Close()
@@ -261,7 +261,6 @@ Module modSqlite
         Dim dbTrans As SQLiteTransaction
 
         Dim lastevn As UInt32
-        Dim i As UInt16
         Dim lastt As Date
 
         dbCommand = New SQLiteCommand(con)
@@ -322,7 +321,7 @@ Module modSqlite
 
                             Select Case rec(5) And &HFE
                                 Case &H82
-                                    dbCommand.CommandText = "INSERT Or REPLACE INTO Events VALUES (" & TimeToStr(t, True) & "," & rec(5).ToString & "," & (GetTemperature(rec, 6, manuf)) & ");"
+                                    dbCommand.CommandText = "INSERT Or REPLACE INTO Events VALUES (" & TimeToStr(t, True) & "," & rec(5).ToString & "," & GetTemperature(rec, 6, manuf) & ");"
                                 Case &H84
                                     dbCommand.CommandText = "INSERT Or REPLACE INTO Events VALUES (" & TimeToStr(t, True) & "," & rec(5).ToString & "," & GetHumidity(rec, 6) & ");"
                                 Case &H88
@@ -351,7 +350,7 @@ Module modSqlite
                             Dim tt As Date = lastt.AddMinutes(1)
                             While tt < t0
                                 ti = tt.Subtract(lastt).TotalMinutes * td + (lastevn)
-                                dbCommand.CommandText += "(" & TimeToStr(tt, False) & "," & ti & "," & CUInt(td) & "),"
+                                dbCommand.CommandText += "(" & TimeToStr(tt, False) & "," & ti & "," & td & "),"
                                 tt = tt.AddMinutes(1)
                             End While
                         End If
@@ -365,7 +364,6 @@ Module modSqlite
                         dbCommand.ExecuteNonQuery()
 
                         lastt = t0
-                        i = BitConverter.ToUInt16(rec, 5) And 4095
                         lastevn = BitConverter.ToUInt32(rec, 1)
                         t0 = t0.AddMinutes(1)
                     Case &H6
