@@ -26,9 +26,9 @@ Module modHttp
         End Sub
 
         Private Sub requestWait(ar As IAsyncResult)
-            Dim ii As Integer
-            Dim Kt As String()
-            Kt = Nothing
+            Dim queryStart As Integer
+            Dim parameters As String()
+            parameters = Nothing
             If Not http.IsListening Then
                 Return
             End If
@@ -37,11 +37,11 @@ Module modHttp
             Try
                 Dim url = context.Request.RawUrl
                 Debug.WriteLine(url)
-                ii = InStr(url, "?")
-                If ii > 0 Then
+                queryStart = InStr(url, "?")
+                If queryStart > 0 Then
                     ' Split before decoding, and each parameter decoded once, so an encoded "&", "+" or "%" stays in its value.
-                    Kt = url.Substring(ii).Split("&"c).Select(Function(p) HttpUtility.UrlDecode(p)).ToArray()
-                    url = url.Substring(0, ii - 1)
+                    parameters = url.Substring(queryStart).Split("&"c).Select(Function(p) HttpUtility.UrlDecode(p)).ToArray()
+                    url = url.Substring(0, queryStart - 1)
                 End If
                 url = tuneUrl(url)
                 context.Response.AddHeader("Access-Control-Allow-Origin", "*")
@@ -54,17 +54,17 @@ Module modHttp
 
                     Select Case url.ToLower
                         Case "query.php"
-                            Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Query(Kt, rs.ReadToEnd))
+                            Dim sendBuffer = Encoding.UTF8.GetBytes(modSqlite.Query(parameters, rs.ReadToEnd))
                             context.Response.ContentLength64 = sendBuffer.Length
                             context.Response.OutputStream.Write(sendBuffer, 0, sendBuffer.Length)
                         Case "nonquery.cgi"
 
                         Case "insert.php"
                             If context.Request.UrlReferrer IsNot Nothing AndAlso InStr(context.Request.UrlReferrer.ToString(), Refstr) > 0 Then
-                                modSqlite.Insert(Kt, rs.ReadToEnd)
+                                modSqlite.Insert(parameters, rs.ReadToEnd)
                             Else
                                 If IsLicensed Then
-                                    modSqlite.Insert(Kt, rs.ReadToEnd)
+                                    modSqlite.Insert(parameters, rs.ReadToEnd)
                                 End If
                                 Console.ForegroundColor = ConsoleColor.Red
                                 Console.WriteLine("HTTP Server error")
@@ -92,10 +92,10 @@ Module modHttp
 
                     ElseIf url = "rename.php" Then
                         If context.Request.UrlReferrer IsNot Nothing AndAlso InStr(context.Request.UrlReferrer.ToString(), Refstr) > 0 Then
-                            modSqlite.Rename(Kt)
+                            modSqlite.Rename(parameters)
                         Else
                             If IsLicensed Then
-                                modSqlite.Rename(Kt)
+                                modSqlite.Rename(parameters)
                             End If
                             Console.ForegroundColor = ConsoleColor.Red
                             Console.WriteLine("HTTP Server error")
@@ -108,10 +108,10 @@ Module modHttp
 
                     ElseIf url = "delete.php" Then
                         If context.Request.UrlReferrer IsNot Nothing AndAlso InStr(context.Request.UrlReferrer.ToString(), Refstr) > 0 Then
-                            modSqlite.Delete(Kt)
+                            modSqlite.Delete(parameters)
                         Else
                             If IsLicensed Then
-                                modSqlite.Delete(Kt)
+                                modSqlite.Delete(parameters)
                             End If
                             Console.ForegroundColor = ConsoleColor.Red
                             Console.WriteLine("HTTP Server error")
