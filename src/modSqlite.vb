@@ -30,7 +30,7 @@ Module modSqlite
         Dim a() As String
         Dim dbname As String = Nothing
         Dim str As String = New String(data)
-        Dim root As String = ""
+        Dim rows As String = ""
 
         For Each t In arg
             a = t.split("=")
@@ -62,20 +62,20 @@ Module modSqlite
         Try
             Dim dt As New DataTable
             Dim command As New SQLiteCommand(str, con)
-            Dim resultado As SQLiteDataReader = command.ExecuteReader()
+            Dim reader As SQLiteDataReader = command.ExecuteReader()
 
-            dt.Load(resultado)
-            resultado.Close()
+            dt.Load(reader)
+            reader.Close()
 
             If dt.Rows.Count > 0 Then
                 For i = 0 To dt.Rows.Count - 1
                     dr = dt.Rows(i)
                     For Each field In dr.ItemArray
-                        root += field.ToString & ";"
+                        rows += field.ToString & ";"
                     Next
-                    root = root.Substring(0, root.Length - 1) & vbCrLf
+                    rows = rows.Substring(0, rows.Length - 1) & vbCrLf
                 Next i
-                root = root.Substring(0, root.Length - 2)
+                rows = rows.Substring(0, rows.Length - 2)
 
             End If
 
@@ -86,7 +86,7 @@ Module modSqlite
 
         con.Close()
 
-        Return root
+        Return rows
 
     End Function
 
@@ -481,55 +481,55 @@ Module modSqlite
     Function Dir() As String
         Dim filePaths() As String = IO.Directory.GetFiles(DataPath)
         Dim fileName As String
-        Dim ll As String = ""
+        Dim names As String = ""
 
         For Each t In filePaths
             fileName = IO.Path.GetFileName(t)
 
             If fileName.Length > 7 Then
                 If fileName.Substring(fileName.Length - 7) = ".sqlite" Then
-                    ll += fileName.Substring(0, fileName.Length - 7) & ";"
+                    names += fileName.Substring(0, fileName.Length - 7) & ";"
                 End If
             End If
 
         Next
 
-        If ll.Length > 0 Then
-            ll = ll.Substring(0, ll.Length - 1)
+        If names.Length > 0 Then
+            names = names.Substring(0, names.Length - 1)
         End If
 
-        Return ll
+        Return names
     End Function
 
     Function Delete(arg() As String) As Boolean
 
         Dim a() As String
-        Dim b1 As String = Nothing
-        Dim b As String
+        Dim name As String = Nothing
+        Dim fileName As String
         Dim filePaths() As String
 
         For Each t In arg
             a = t.split("=")
             If a.Length = 2 Then
                 If a(0) = "name" Then
-                    b1 = a(1)
+                    name = a(1)
                 End If
             End If
         Next
 
-        If b1 Is Nothing Then
+        If name Is Nothing Then
             Return False
         End If
 
         filePaths = IO.Directory.GetFiles(DataPath)
 
         For Each t In filePaths
-            b = IO.Path.GetFileName(t)
+            fileName = IO.Path.GetFileName(t)
 
-            If b.Length > 3 Then
-                If b.Substring(b.Length - 7) = ".sqlite" Then
-                    If b1 = b.Substring(0, b.Length - 7) Then
-                        IO.File.Delete(DataPath & b1 & ".sqlite")
+            If fileName.Length > 3 Then
+                If fileName.Substring(fileName.Length - 7) = ".sqlite" Then
+                    If name = fileName.Substring(0, fileName.Length - 7) Then
+                        IO.File.Delete(DataPath & name & ".sqlite")
                         Return True
                     End If
                 End If
@@ -543,9 +543,9 @@ Module modSqlite
     Function Rename(arg() As String) As Boolean
 
         Dim a() As String
-        Dim b1 As String = Nothing
-        Dim b2 As String = Nothing
-        Dim b As String
+        Dim oldName As String = Nothing
+        Dim newName As String = Nothing
+        Dim fileName As String
         Dim filePaths() As String
 
         For Each t In arg
@@ -553,35 +553,35 @@ Module modSqlite
 
             If a.Length = 2 Then
                 If a(0) = "old" Then
-                    b1 = a(1)
+                    oldName = a(1)
                 End If
                 If a(0) = "new" Then
-                    b2 = a(1)
+                    newName = a(1)
                 End If
             End If
         Next
 
-        If b1 Is Nothing Then
+        If oldName Is Nothing Then
             Return False
         End If
 
-        If b2 Is Nothing Then
+        If newName Is Nothing Then
             Return False
         End If
 
-        If Not IsInDataPath(DataPath & b2 & ".sqlite") Then
+        If Not IsInDataPath(DataPath & newName & ".sqlite") Then
             Return False
         End If
 
         filePaths = IO.Directory.GetFiles(DataPath)
 
         For Each t In filePaths
-            b = IO.Path.GetFileName(t)
+            fileName = IO.Path.GetFileName(t)
 
-            If b.Length > 3 Then
-                If b.Substring(b.Length - 7) = ".sqlite" Then
-                    If b1 = b.Substring(0, b.Length - 7) Then
-                        FileSystem.Rename(DataPath & b1 & ".sqlite", DataPath & b2 & ".sqlite")
+            If fileName.Length > 3 Then
+                If fileName.Substring(fileName.Length - 7) = ".sqlite" Then
+                    If oldName = fileName.Substring(0, fileName.Length - 7) Then
+                        FileSystem.Rename(DataPath & oldName & ".sqlite", DataPath & newName & ".sqlite")
                         Return True
                     End If
                 End If
