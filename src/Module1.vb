@@ -24,7 +24,7 @@ Partial Module Module1
 
     Private CSRProcessRun As Boolean
     Private ReturnString As String
-    Private _pool As SemaphoreSlim
+    Private ReplySignal As SemaphoreSlim
     Private CurrConnection As String
     Private ErrorString As String
 
@@ -129,12 +129,12 @@ Partial Module Module1
 
         ' Starts at zero, so Wait blocks until InterProcOutputHandler sees "usb on" or "Adieu!"
         ' and releases it.
-        _pool = New SemaphoreSlim(0, 3)
+        ReplySignal = New SemaphoreSlim(0, 3)
 
         CMDThread = New System.Threading.Thread(AddressOf CMDAutomate)
         CMDThread.Start()
 
-        If _pool.Wait(1000) = False Then
+        If ReplySignal.Wait(1000) = False Then
             Console.ForegroundColor = ConsoleColor.Red
             Console.WriteLine("Not found CSR USB")
             Return False
@@ -183,68 +183,68 @@ Partial Module Module1
 
     End Sub
 
-    Private c As String
+    Private outputLine As String
 
     ''' <summary>
-    ''' Runs on the output-reader thread. Result and ReturnString are set here before _pool is
-    ''' released, so a waiting Command or SendCmd reads them after it wakes.
+    ''' Runs on the output-reader thread. Result and ReturnString are set here before ReplySignal
+    ''' is released, so a waiting Command or SendCmd reads them after it wakes.
     ''' </summary>
     Public Sub InterProcOutputHandler(ByVal sendingProcess As Object,
     ByVal outLine As DataReceivedEventArgs)
 
         If String.IsNullOrEmpty(outLine.Data) Then Exit Sub
 
-        c = outLine.Data
-        If InStr(c, "HCI TRANSPORT FAILED") > 0 Then
+        outputLine = outLine.Data
+        If InStr(outputLine, "HCI TRANSPORT FAILED") > 0 Then
             Result = ERROR_CMD
             Exit Sub
-        ElseIf Left(c, 6) = "usb on" Then
+        ElseIf Left(outputLine, 6) = "usb on" Then
             Result = 1
-            _pool.Release()
+            ReplySignal.Release()
             Exit Sub
-        ElseIf InStr(c, "Adieu!") > 0 Then
+        ElseIf InStr(outputLine, "Adieu!") > 0 Then
             Result = 1
-            _pool.Release()
+            ReplySignal.Release()
             Exit Sub
         End If
 
-        ' Tokens are split on single spaces, and lines(1) holds the event name.
-        Dim lines() As String = c.Split(New Char() {" "c})
-        If lines.Length < 2 Then Exit Sub
+        ' Tokens are split on single spaces, and tokens(1) holds the event name.
+        Dim tokens() As String = outputLine.Split(New Char() {" "c})
+        If tokens.Length < 2 Then Exit Sub
 
-        Dim findstring As String = lines(1)
+        Dim eventName As String = tokens(1)
 
-        Select Case findstring
+        Select Case eventName
             Case "LE_advertising_report"
-                FrameLeScan(c)
+                FrameLeScan(outputLine)
 
 
             Case "LE_connection_complete"
-                If lines(2) = "success" Then
-                    CurrConnection = lines(3)
+                If tokens(2) = "success" Then
+                    CurrConnection = tokens(3)
                     Result = 1
                 Else
                     Result = -1
                 End If
-                _pool.Release()
+                ReplySignal.Release()
             Case "command_complete"
-                If lines(4) = "success" Then
-                    If lines.Length > 5 Then ReturnString = lines(5)
+                If tokens(4) = "success" Then
+                    If tokens.Length > 5 Then ReturnString = tokens(5)
                     Result = 1
                 Else
                     Result = -1
                 End If
-                _pool.Release()
+                ReplySignal.Release()
 
             Case "disconnection_complete"
-                _pool.Release()
+                ReplySignal.Release()
 
             Case "acl"
 
-                If lines(2) = CurrConnection Then
-                    ' lines(7) is the payload wrapped in one character on each side, which this
+                If tokens(2) = CurrConnection Then
+                    ' tokens(7) is the payload wrapped in one character on each side, which this
                     ' strips. For example, a 10-character token gives its middle 8 hex digits.
-                    ReturnString = lines(7).Substring(1, lines(7).Length - 2)
+                    ReturnString = tokens(7).Substring(1, tokens(7).Length - 2)
                     ' Replies starting with "02" are dropped without waking a waiter.
                     If ReturnString.Substring(0, 2) = "02" Then Exit Sub
                     If ReturnString.Length > 6 Then
@@ -266,7 +266,7 @@ Partial Module Module1
                         End If
                     End If
 
-                    _pool.Release()
+                    ReplySignal.Release()
 
                     Result = 1
 
@@ -279,31 +279,31 @@ Partial Module Module1
 
     ''' <summary>
     ''' Rebuilds one tool advertising line as an HCI LE Meta event (043E). Lines with fewer than 16
-    ''' tokens, empty data, or a data length that disagrees with lines(11) are dropped.
+    ''' tokens, empty data, or a data length that disagrees with tokens(11) are dropped.
     ''' </summary>
     Private Sub FrameLeScan(ByVal inData As String)
 
-        Dim lines() As String = inData.Split(New Char() {" "c})
-        If lines.Length < 16 Then Exit Sub
+        Dim tokens() As String = inData.Split(New Char() {" "c})
+        If tokens.Length < 16 Then Exit Sub
 
-        If lines(1) <> "LE_advertising_report" Then Exit Sub
+        If tokens(1) <> "LE_advertising_report" Then Exit Sub
 
         Dim data As String
 
-        ' lines(9) carries a 2-character prefix and 12 address digits. The byte order is reversed,
+        ' tokens(9) carries a 2-character prefix and 12 address digits. The byte order is reversed,
         ' so "0x112233445566" becomes "665544332211".
-        Dim addr As String = lines(9).Substring(12, 2)
-        addr += lines(9).Substring(10, 2)
-        addr += lines(9).Substring(8, 2)
-        addr += lines(9).Substring(6, 2)
-        addr += lines(9).Substring(4, 2)
-        addr += lines(9).Substring(2, 2)
+        Dim addr As String = tokens(9).Substring(12, 2)
+        addr += tokens(9).Substring(10, 2)
+        addr += tokens(9).Substring(8, 2)
+        addr += tokens(9).Substring(6, 2)
+        addr += tokens(9).Substring(4, 2)
+        addr += tokens(9).Substring(2, 2)
 
-        data = lines(13).Substring(1, lines(13).Length - 2)
+        data = tokens(13).Substring(1, tokens(13).Length - 2)
         If data.Length = 0 Then Exit Sub
-        If data.Length <> 2 * Val(lines(11)) Then Exit Sub
+        If data.Length <> 2 * Val(tokens(11)) Then Exit Sub
 
-        Dim rssi As Integer = Val(lines(15))
+        Dim rssi As Integer = Val(tokens(15))
         ' A negative RSSI is sent as an unsigned byte, so -60 becomes 196, which is "C4".
         If rssi < 0 Then rssi = 256 + rssi
         data &= "00" & NewHex(rssi And 255)
@@ -332,10 +332,10 @@ Partial Module Module1
     Public Function Command(ByVal cmd As String, Optional TimeOut As UInteger = 4000) As Integer
 
         ' The semaphore is made before the line goes out, so a quick reply cannot release the old one.
-        _pool = New SemaphoreSlim(0)
+        ReplySignal = New SemaphoreSlim(0)
         writer.WriteLine(cmd)
 
-        If _pool.Wait(TimeOut) Then
+        If ReplySignal.Wait(TimeOut) Then
 
             Return Result
 
@@ -471,15 +471,15 @@ Partial Module Module1
     ''' </summary>
     Private Function ReadBlob(ByVal handle As String) As String
 
-        Dim fin As Short = 22
+        Dim offset As Short = 22
 
         ReadBlob = ""
-        Do While SendCmd(CurrConnection, "0C" & handle & NewHex(fin And 255) & NewHex(fin >> 8)) = 1
+        Do While SendCmd(CurrConnection, "0C" & handle & NewHex(offset And 255) & NewHex(offset >> 8)) = 1
 
             If ReturnString.Substring(0, 2) = "0d" Then
                 ReadBlob &= ReturnString.Substring(2)
                 If ReturnString.Length = 46 Then
-                    fin += 22
+                    offset += 22
                 Else
                     Exit Function
                 End If
@@ -524,13 +524,13 @@ Partial Module Module1
 
         Result = 0
         CurrConnection = connection
-        _pool = New SemaphoreSlim(0)
+        ReplySignal = New SemaphoreSlim(0)
         writer.WriteLine(str.ToLower)
         If NoAck Then
             Return 1
         End If
 
-        If _pool.Wait(TimeOut) = False Then
+        If ReplySignal.Wait(TimeOut) = False Then
             Return ERROR_TIMEOUT
         Else
 
