@@ -253,7 +253,7 @@ Module modSqlite
         Dim j As Long
         Dim t As Date, t0 As Date
         Dim rec(7) As Byte
-        Dim lastDir As Byte
+        Dim lastQuantity As Byte
         Dim addrs As String
         Dim a() As String
 
@@ -300,7 +300,7 @@ Module modSqlite
             j = 0
         End If
 
-        lastDir = &HFF
+        lastQuantity = &HFF
 
         For d = j To Data.Length - 1 Step 8
 
@@ -314,7 +314,7 @@ Module modSqlite
 
                         If (rec(5) And &H80) = 0 Then
                             t0 = t
-                            lastDir = 255
+                            lastQuantity = 255
                         End If
 
                         If (rec(5) And &H80) = &H80 Then
@@ -376,11 +376,11 @@ Module modSqlite
 
                     Case &HB
 
-                        If rec(5) < lastDir = False Then
+                        If rec(5) < lastQuantity = False Then
                             t0 = t0.AddMinutes(3 * interval)
                         End If
 
-                        lastDir = rec(5)
+                        lastQuantity = rec(5)
 
                         If rec(5) = 1 Then
 
@@ -645,10 +645,9 @@ Module modSqlite
 
     Private Function RestoreTime(ByRef Data() As Byte, interval As UInt16) As Date
         Dim j As Long
-        Dim rec(7) As Byte
         Dim t As Date
-        Dim ch As Boolean
-        Dim av As Byte
+        Dim slotCounted As Boolean
+        Dim slotQuantity As Byte
 
         t = Now
 
@@ -656,20 +655,20 @@ Module modSqlite
             Select Case Data(j) >> 4
                 Case &H5
                     t = t.AddMinutes(-1 * interval)
-                    ch = False
+                    slotCounted = False
                 Case &H6
                     t = t.AddMinutes(-1 * interval)
-                    ch = False
+                    slotCounted = False
                 Case &HB
-                    If ch = False Or av = Data(j + 5) Then
+                    If slotCounted = False Or slotQuantity = Data(j + 5) Then
                         t = t.AddMinutes(-3 * interval)
-                        av = Data(j + 5)
-                        ch = True
+                        slotQuantity = Data(j + 5)
+                        slotCounted = True
                     Else
-                        ch = False
+                        slotCounted = False
                     End If
                 Case Else
-                    ch = False
+                    slotCounted = False
             End Select
         Next
 
