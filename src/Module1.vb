@@ -161,7 +161,7 @@ Partial Module Module1
     ''' </summary>
     Private Sub CMDAutomate()
 
-        Dim cmd As New Process()
+        Dim toolProcess As New Process()
         Dim startInfo As New ProcessStartInfo
         startInfo.FileName = "btcli.exe"
         startInfo.Arguments = " /K usb \\.\csr" & usbInterface.ToString & " -t"
@@ -170,16 +170,16 @@ Partial Module Module1
         startInfo.UseShellExecute = False
         startInfo.CreateNoWindow = True
 
-        AddHandler cmd.OutputDataReceived, AddressOf InterProcOutputHandler
+        AddHandler toolProcess.OutputDataReceived, AddressOf InterProcOutputHandler
 
-        cmd.StartInfo = startInfo
-        cmd.Start()
+        toolProcess.StartInfo = startInfo
+        toolProcess.Start()
 
-        writer = cmd.StandardInput
+        writer = toolProcess.StandardInput
 
         CSRProcessRun = True
 
-        cmd.BeginOutputReadLine()
+        toolProcess.BeginOutputReadLine()
 
     End Sub
 
